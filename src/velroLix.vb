@@ -530,12 +530,11 @@ Module velroLix
         Next
 
         Dim strAllowIPSplit() As String
-        ' Addresses are separated by ';'. With no /allowIP or /disallowIP the split yields a
-        ' single empty string, so the list handed to the user has one empty entry rather than
-        ' none.
-        strAllowIPSplit = strAllowIP.Split(";")
+        ' Addresses are separated by ';'. Empty entries are dropped, so with no /allowIP or
+        ' /disallowIP the list handed to the user is empty.
+        strAllowIPSplit = strAllowIP.Split(";", StringSplitOptions.RemoveEmptyEntries)
         Dim strDisallowIPSplit() As String
-        strDisallowIPSplit = strDisallowIP.Split(";")
+        strDisallowIPSplit = strDisallowIP.Split(";", StringSplitOptions.RemoveEmptyEntries)
 
         Dim lstAllowIP As List(Of String)
         Dim lstDisallowIP As List(Of String)
@@ -712,9 +711,9 @@ Module velroLix
         Next
 
         Dim strAllowIPSplit() As String
-        strAllowIPSplit = strAllowIP.Split(";")
+        strAllowIPSplit = strAllowIP.Split(";", StringSplitOptions.RemoveEmptyEntries)
         Dim strDisallowIPSplit() As String
-        strDisallowIPSplit = strDisallowIP.Split(";")
+        strDisallowIPSplit = strDisallowIP.Split(";", StringSplitOptions.RemoveEmptyEntries)
 
         Dim lstAllowIP As List(Of String)
         Dim lstDisallowIP As List(Of String)
