@@ -658,10 +658,6 @@ Module velroLix
 
             ftpApi.Connect(strServerPass)
             Dim settings = ftpApi.GetAccountSettings
-            Dim deleteUser As New User With
-            {
-                .UserName = strUserName
-            }
 
             ' If no user matches, nothing is removed, yet the settings are still written and
             ' "Action completed" is still logged.
@@ -820,10 +816,6 @@ Module velroLix
 
             ftpApi.Connect(strServerPass)
             Dim settings = ftpApi.GetAccountSettings
-            Dim deleteGroup As New Group With
-            {
-                .GroupName = strGroupName
-            }
 
             settings.Groups.RemoveAll(Function(x) x.GroupName = strGroupName)
 
