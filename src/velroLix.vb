@@ -566,35 +566,34 @@ Module velroLix
             ' Each right adds its flag at most once, and rights are found by case-sensitive
             ' substring, so separators and order do not matter. For example,
             ' "DirList,FileRead,IsHome" gives 4 + 64 + 256 = 324, and all nine give 511, well
-            ' within UInt16. The sum is cast to AccessRights, so these numbers must match that
-            ' enum's flag values.
+            ' within UInt16. The sum is cast back to AccessRights.
             Dim setAccessRights As UInt16 = 0
             If strACL.Contains("DirList") Then
-                setAccessRights = setAccessRights + 4
+                setAccessRights = setAccessRights + AccessRights.DirList
             End If
             If strACL.Contains("DirSubdirs") Then
-                setAccessRights = setAccessRights + 8
+                setAccessRights = setAccessRights + AccessRights.DirSubdirs
             End If
             If strACL.Contains("DirCreate") Then
-                setAccessRights = setAccessRights + 1
+                setAccessRights = setAccessRights + AccessRights.DirCreate
             End If
             If strACL.Contains("DirDelete") Then
-                setAccessRights = setAccessRights + 2
+                setAccessRights = setAccessRights + AccessRights.DirDelete
             End If
             If strACL.Contains("FileRead") Then
-                setAccessRights = setAccessRights + 64
+                setAccessRights = setAccessRights + AccessRights.FileRead
             End If
             If strACL.Contains("FileWrite") Then
-                setAccessRights = setAccessRights + 128
+                setAccessRights = setAccessRights + AccessRights.FileWrite
             End If
             If strACL.Contains("FileDelete") Then
-                setAccessRights = setAccessRights + 32
+                setAccessRights = setAccessRights + AccessRights.FileDelete
             End If
             If strACL.Contains("FileAppend") Then
-                setAccessRights = setAccessRights + 16
+                setAccessRights = setAccessRights + AccessRights.FileAppend
             End If
             If strACL.Contains("IsHome") Then
-                setAccessRights = setAccessRights + 256
+                setAccessRights = setAccessRights + AccessRights.IsHome
             End If
 
             ftpApi.Connect(strServerPass)
@@ -737,31 +736,31 @@ Module velroLix
             ' These are the same flag sums as in AddFTPUser; the largest possible value is 511.
             Dim setAccessRights As UInt64 = 0
             If strACL.Contains("DirList") Then
-                setAccessRights += 4
+                setAccessRights += AccessRights.DirList
             End If
             If strACL.Contains("DirSubdirs") Then
-                setAccessRights += 8
+                setAccessRights += AccessRights.DirSubdirs
             End If
             If strACL.Contains("DirCreate") Then
-                setAccessRights += 1
+                setAccessRights += AccessRights.DirCreate
             End If
             If strACL.Contains("DirDelete") Then
-                setAccessRights += 2
+                setAccessRights += AccessRights.DirDelete
             End If
             If strACL.Contains("FileRead") Then
-                setAccessRights += 64
+                setAccessRights += AccessRights.FileRead
             End If
             If strACL.Contains("FileWrite") Then
-                setAccessRights += 128
+                setAccessRights += AccessRights.FileWrite
             End If
             If strACL.Contains("FileDelete") Then
-                setAccessRights += 32
+                setAccessRights += AccessRights.FileDelete
             End If
             If strACL.Contains("FileAppend") Then
-                setAccessRights += 16
+                setAccessRights += AccessRights.FileAppend
             End If
             If strACL.Contains("IsHome") Then
-                setAccessRights += 256
+                setAccessRights += AccessRights.IsHome
             End If
 
             ftpApi.Connect(strServerPass)
